@@ -1,0 +1,55 @@
+Option Strict On
+Option Explicit On
+
+
+''' <summary>
+''' Label that records the database column it shows, that column's SQL Server type, and a read-only
+''' flag.
+''' </summary>
+Public Class DataLabel
+    Inherits System.Web.UI.WebControls.Label
+    Implements IDataFormInterface
+
+    ''' <summary>
+    ''' No initializer, so DataField is Nothing until assigned.
+    ''' </summary>
+    Private _dataField As String
+
+    Public Overloads Property DataReadOnly() As Boolean Implements IDataFormInterface.DataReadOnly
+        Get
+            Return _dataReadOnly
+        End Get
+        Set(ByVal Value As Boolean)
+            _dataReadOnly = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The only control here that starts read-only, since a label cannot take input.
+    ''' </summary>
+    Private _dataReadOnly As Boolean = True
+
+    Public Overloads Property DataField() As String Implements IDataFormInterface.DataField
+        Get
+            Return _dataField
+        End Get
+        Set(ByVal Value As String)
+            _dataField = Value
+        End Set
+    End Property
+
+    Public Overloads Property DataType() As System.Data.SqlDbType Implements IDataFormInterface.DataType
+        Get
+            Return _dataType
+        End Get
+        Set(ByVal Value As System.Data.SqlDbType)
+            _dataType = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' No initializer: the zero value, BigInt, is what Save and Update send as an untyped
+    ''' parameter, as the OleDb twin does with Empty.
+    ''' </summary>
+    Private _dataType As System.Data.SqlDbType
+End Class
