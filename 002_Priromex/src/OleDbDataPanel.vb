@@ -426,7 +426,7 @@ Public Property CommandText() As String
                             DataFieldVal = DirectCast(ctlChildControl, OleDbDataDropDownList).SelectedItem.Value
 
                         Case "Priromex.OleDbDataListBox", "Priromex.OleDbDataCheckBoxList", "Priromex.OleDbDataRadioButtonList"
-                            DataFieldVal = DirectCast(ctlChildControl, OleDbDataListBox).SelectedItem.Value
+                            DataFieldVal = DirectCast(ctlChildControl, ListControl).SelectedItem.Value
 
                         Case "Priromex.OleDbDataCheckBox"
                             If DirectCast(ctlChildControl, OleDbDataCheckBox).Checked Then
@@ -732,25 +732,25 @@ Public Property CommandText() As String
     Private Function AssignDataFieldRecurse(ByVal ctlMasterControl As Control, ByVal fieldName As String, ByVal fieldValue As Object)
 
         Dim ctlChildControl As Control
-        Dim tmpddl As DataDropDownList
+        Dim tmpddl As OleDbDataDropDownList
         Dim tmplstItem As ListItem
-        Dim tmplst As DataListBox
+        Dim tmplst As OleDbDataListBox
 
         For Each ctlChildControl In ctlMasterControl.Controls
 
             If Not ctlChildControl.GetType().GetInterface("IOleDbDataFormInterface") Is Nothing Then
                 If DirectCast(ctlChildControl, IOleDbDataFormInterface).DataField = fieldName Then
                     Select Case ctlChildControl.GetType.ToString
-                        Case "Priromex.DataLabel"
+                        Case "Priromex.OleDbDataLabel"
                             ' DBNull.ToString gives an empty string, so a NULL column clears
                             ' the text.
-                            DirectCast(ctlChildControl, DataLabel).Text = fieldValue.ToString
+                            DirectCast(ctlChildControl, OleDbDataLabel).Text = fieldValue.ToString
                         Case "Priromex.OleDbDataTextBox"
                             DirectCast(ctlChildControl, OleDbDataTextBox).Text = fieldValue.ToString
                         Case "Priromex.OleDbDataCheckBox"
                             DirectCast(ctlChildControl, OleDbDataCheckBox).Checked = convertBoolean(fieldValue)
-                        Case "Priromex.DataDropDownList"
-                            tmpddl = DirectCast(ctlChildControl, DataDropDownList)
+                        Case "Priromex.OleDbDataDropDownList"
+                            tmpddl = DirectCast(ctlChildControl, OleDbDataDropDownList)
                             ' The old selection is cleared first so that a NULL value leaves
                             ' nothing selected. The item comparison is late bound against the
                             ' raw column value.
@@ -762,8 +762,8 @@ Public Property CommandText() As String
                                     End If
                                 Next
                             End If
-                        Case "Priromex.DataListBox"
-                            tmplst = DirectCast(ctlChildControl, DataListBox)
+                        Case "Priromex.OleDbDataListBox"
+                            tmplst = DirectCast(ctlChildControl, OleDbDataListBox)
                             tmplst.SelectedIndex = -1
                             If fieldValue IsNot DBNull.Value Then
                                 For Each tmplstItem In tmplst.Items

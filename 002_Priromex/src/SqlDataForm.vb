@@ -488,7 +488,7 @@ Public Class SqlDataForm
                             objValue = DirectCast(ctlControl, DataDropDownList).SelectedItem.Value
 
                         Case "Priromex.DataListBox", "Priromex.DataCheckBoxList", "Priromex.DataRadioButtonList"
-                            objValue = DirectCast(ctlControl, DataListBox).SelectedItem.Value
+                            objValue = DirectCast(ctlControl, ListControl).SelectedItem.Value
 
                         Case "Priromex.DataCheckBox"
                             If DirectCast(ctlControl, DataCheckBox).Checked Then

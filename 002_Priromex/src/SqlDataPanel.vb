@@ -373,7 +373,7 @@ Public Class SqlDataPanel
                 ElseIf ThisControlType = "Priromex.DataDropDownList" Then
                     DataFieldValue = CType(SingleControl, DataDropDownList).SelectedItem.Value
                 ElseIf ThisControlType = "Priromex.DataListBox" OrElse ThisControlType = "Priromex.DataCheckBoxList" OrElse ThisControlType = "Priromex.DataRadioButtonList" Then
-                    DataFieldValue = CType(SingleControl, DataListBox).SelectedItem.Value
+                    DataFieldValue = CType(SingleControl, ListControl).SelectedItem.Value
                 ElseIf ThisControlType = "Priromex.DataCheckBox" Then
                     If CType(SingleControl, DataCheckBox).Checked Then
                         DataFieldValue = True
