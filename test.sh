@@ -1,12 +1,13 @@
 #!/usr/bin/env bash
 # Builds everything, starts the SQL Server stand-in on a fresh database and the web host (run.sh),
-# runs every test project, and stops what it started.
+# with the library's test pages as a second application at /lib, runs every test project, and
+# stops what it started.
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build
 mkdir -p .run
 rm -f .run/test.db*
-DATAFORM_DB=.run/test.db ./run.sh > .run/test-run.log 2>&1 &
+DATAFORM_DB=.run/test.db DATAFORM_APPS=/lib:$PWD/002_Priromex/tests/Pages ./run.sh > .run/test-run.log 2>&1 &
 runner=$!
 trap 'kill $runner 2>/dev/null; wait $runner 2>/dev/null || true' EXIT
 for _ in $(seq 60); do

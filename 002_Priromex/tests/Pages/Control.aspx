@@ -1,0 +1,1 @@
+<%@ Page Inherits="Priromex.Tests.ControlPage" AutoEventWireup="false" %>
