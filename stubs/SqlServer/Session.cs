@@ -180,7 +180,7 @@ sealed class Session
         Execute(sql, parameters, true);
     }
 
-    static bool IsUnicode(byte type) => type is NVARCHAR or NCHAR or NTEXT;
+    static Encoding TextEncoding(byte type) => type is NVARCHAR or NCHAR or NTEXT ? Encoding.Unicode : Ansi;
 
     // Values keep their kind for SQLite: numbers as numbers, bit as 0/1, datetime as ISO text.
     static object ReadValue(BinaryReader r)
@@ -221,18 +221,18 @@ sealed class Session
                 if (max != 0xFFFF)
                 {
                     int n = r.ReadUInt16();
-                    return n == 0xFFFF ? null : (IsUnicode(type) ? Encoding.Unicode : Ansi).GetString(r.ReadBytes(n));
+                    return n == 0xFFFF ? null : TextEncoding(type).GetString(r.ReadBytes(n));
                 }
                 if (r.ReadUInt64() == ulong.MaxValue) return null; // PLP: total length, then chunks up to a zero one
                 var plp = new MemoryStream();
                 for (int n; (n = r.ReadInt32()) != 0;) plp.Write(r.ReadBytes(n));
-                return (IsUnicode(type) ? Encoding.Unicode : Ansi).GetString(plp.ToArray());
+                return TextEncoding(type).GetString(plp.ToArray());
             }
             case NTEXT: case TEXT:
             {
                 r.ReadBytes(4 + 5);
                 int n = r.ReadInt32();
-                return n == -1 ? null : (IsUnicode(type) ? Encoding.Unicode : Ansi).GetString(r.ReadBytes(n));
+                return n == -1 ? null : TextEncoding(type).GetString(r.ReadBytes(n));
             }
             default: throw new NotSupportedException($"parameter type 0x{type:X2}");
         }
@@ -456,7 +456,7 @@ sealed class Session
                     w.Write(magnitude);
                     break;
                 default:
-                    byte[] text = (IsUnicode(c.Type) ? Encoding.Unicode : Ansi).GetBytes(Convert.ToString(v, Invariant));
+                    byte[] text = TextEncoding(c.Type).GetBytes(Convert.ToString(v, Invariant));
                     if (c.Type is NTEXT or TEXT)
                     {
                         w.Write((byte)16); // text pointer and timestamp, then the length
