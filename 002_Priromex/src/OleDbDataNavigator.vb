@@ -123,9 +123,12 @@ Public Class OleDbDataNavigator
     End Sub
     Private Sub btnButton_MoveFirst(ByVal s As Object, ByVal e As System.EventArgs)
         CurrentRecordIndex = 0
-        ' The key is passed on as a string, so key column values must convert with CStr.
-        _controlToNavigate.DataKeyValue = CStr(_dataKeys.Rows(CurrentRecordIndex).Item(0))
-        _controlToNavigate.Refresh()
+        ' The key is passed on as a string, so key column values must convert with CStr. With
+        ' no keys nothing moves.
+        If _dataKeys.Rows.Count > 0 Then
+            _controlToNavigate.DataKeyValue = CStr(_dataKeys.Rows(CurrentRecordIndex).Item(0))
+            _controlToNavigate.Refresh()
+        End If
         OnMoveFirst(EventArgs.Empty)
     End Sub
     Protected Sub OnMovePrevious(ByVal e As EventArgs)
@@ -165,10 +168,12 @@ Public Class OleDbDataNavigator
         RaiseEvent MoveLast(Me, e)
     End Sub
     Private Sub btnButton_MoveLast(ByVal s As Object, ByVal e As System.EventArgs)
-        ' The last row is Count - 1, e.g. 4 when there are 5 keys.
-        CurrentRecordIndex = _dataKeys.Rows.Count - 1
-        _controlToNavigate.DataKeyValue = CStr(_dataKeys.Rows(CurrentRecordIndex).Item(0))
-        _controlToNavigate.Refresh()
+        ' The last row is Count - 1, e.g. 4 when there are 5 keys. With no keys nothing moves.
+        If _dataKeys.Rows.Count > 0 Then
+            CurrentRecordIndex = _dataKeys.Rows.Count - 1
+            _controlToNavigate.DataKeyValue = CStr(_dataKeys.Rows(CurrentRecordIndex).Item(0))
+            _controlToNavigate.Refresh()
+        End If
         OnMoveLast(EventArgs.Empty)
     End Sub
 
@@ -184,7 +189,8 @@ Public Class OleDbDataNavigator
             Context.Trace.Warn("Retrieving Keys for Navigator")
             Dim keyField As String = _controlToNavigate.DataKeyField.Trim
             Dim keyTable As String = _controlToNavigate.TableName.Trim
-            ' Without a key field or table name no query runs, and _dataKeys stays Nothing.
+            ' Without a key field or table name no query runs, and _dataKeys is an empty table.
+            _dataKeys = New System.Data.DataTable
             If keyField = String.Empty Or keyTable = String.Empty Then
                 Exit Sub
             End If
@@ -197,8 +203,8 @@ Public Class OleDbDataNavigator
             _dataKeys = ds.Tables(0)
             ViewState("DataKeys") = _dataKeys
             ' On a postback the position comes from ViewState, so only the first request moves
-            ' to record 0.
-            If Page.IsPostBack Then
+            ' to record 0, when there is one.
+            If Page.IsPostBack Or _dataKeys.Rows.Count = 0 Then
                 Exit Sub
             End If
             CurrentRecordIndex = 0
@@ -274,12 +280,14 @@ Public Class OleDbDataNavigator
             Throw New ArgumentException("OleDbDataNavigator could not find a control to navigate!")
         End If
         Me.LoadDataKeys()
+        MyBase.OnLoad(e)
     End Sub
 
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         ' The index is zero-based and shown plus one. Index 0 of 12 keys reads "Record 1 of
         ' 12".
         _navCell.Text = String.Format("Record {0} of {1}", CurrentRecordIndex + 1, _dataKeys.Rows.Count)
+        MyBase.OnPreRender(e)
     End Sub
 
 #End Region

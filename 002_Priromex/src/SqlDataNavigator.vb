@@ -20,9 +20,12 @@ Public Class SqlDataNavigator
 
     Private Sub btnButton_MoveFirst(s As Object, e As EventArgs)
         CurrentRecordIndex = 0
-        ' Column 0 is the key, because the query selects only the key field.
-        _controlToNavigate.DataKeyValue = _dataKeys.Rows(CurrentRecordIndex).Item(0)
-        _controlToNavigate.Refresh()
+        ' Column 0 is the key, because the query selects only the key field. With no keys
+        ' nothing moves.
+        If _dataKeys.Rows.Count > 0 Then
+            _controlToNavigate.DataKeyValue = _dataKeys.Rows(CurrentRecordIndex).Item(0)
+            _controlToNavigate.Refresh()
+        End If
         OnMoveFirst(EventArgs.Empty)
     End Sub
 
@@ -68,10 +71,13 @@ Public Class SqlDataNavigator
         RaiseEvent MoveLast(Me, e)
     End Sub
     Private Sub btnButton_MoveLast(s As Object, e As System.EventArgs)
-        ' The last index is the row count minus one; with 10 keys that is 9.
-        CurrentRecordIndex = _dataKeys.Rows.Count - 1
-        _controlToNavigate.DataKeyValue = _dataKeys.Rows(CurrentRecordIndex).Item(0)
-        _controlToNavigate.Refresh()
+        ' The last index is the row count minus one; with 10 keys that is 9. With no keys
+        ' nothing moves.
+        If _dataKeys.Rows.Count > 0 Then
+            CurrentRecordIndex = _dataKeys.Rows.Count - 1
+            _controlToNavigate.DataKeyValue = _dataKeys.Rows(CurrentRecordIndex).Item(0)
+            _controlToNavigate.Refresh()
+        End If
         OnMoveLast(EventArgs.Empty)
     End Sub
 
@@ -166,7 +172,8 @@ Public Class SqlDataNavigator
             Dim tableName As String = _controlToNavigate.TableName.Trim
 
 
-            ' If either name is blank, nothing is queried and _dataKeys stays Nothing.
+            ' If either name is blank, nothing is queried and _dataKeys is an empty table.
+            _dataKeys = New DataTable
             If dataKeyField <> String.Empty And tableName <> String.Empty Then
 
                 ' Keys are sorted by the key field, so positions follow key order. With keys 5, 9
@@ -179,9 +186,9 @@ Public Class SqlDataNavigator
                 _dataKeys = dsDataKeys.Tables(0)
                 ViewState("DataKeys") = _dataKeys
 
-                ' The first record is selected only on the first request. On postbacks the
-                ' position comes from ViewState instead.
-                If Not Page.IsPostBack Then
+                ' The first record is selected only on the first request, and only when there is
+                ' one. On postbacks the position comes from ViewState instead.
+                If Not Page.IsPostBack And _dataKeys.Rows.Count > 0 Then
                     CurrentRecordIndex = 0
                     _controlToNavigate.DataKeyValue = _dataKeys.Rows(CurrentRecordIndex).Item(0)
                     _controlToNavigate.Refresh()
@@ -254,11 +261,13 @@ Public Class SqlDataNavigator
         End If
 
         LoadDataKeys()
+        MyBase.OnLoad(e)
     End Sub
 
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         ' The index is shown one-based: index 0 of 10 keys reads "Record 1 of 10".
         _navCell.Text = String.Format("Record {0} of {1}", CurrentRecordIndex + 1, _dataKeys.Rows.Count)
+        MyBase.OnPreRender(e)
     End Sub
 
 End Class

@@ -143,4 +143,12 @@ Public Class PageTests
         Assert.Equal("Ann", page.Value("Name"))
         Assert.Contains("Record 1 of 3", page.Html)
     End Sub
+
+    <Theory, InlineData(True), InlineData(False)>
+    Public Sub Navigator_OverAnEmptyTableOrABlankTableName_ShowsThePageAndStays(ByVal named As Boolean)
+        Dim page = HostPage.Open(String.Format("control=panel&table={0}&mode=Custom&declared=1&navigator=1", If(named, HostPage.NewTable(), "")))
+        Assert.Contains("Record 1 of 0", page.Html)
+        Assert.Equal("BOF=False EOF=False ", page.Click(">>").Events)
+        Assert.Equal("BOF=False EOF=False ", page.Click("<<").Events)
+    End Sub
 End Class
