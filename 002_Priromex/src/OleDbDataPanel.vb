@@ -416,8 +416,9 @@ Public Property CommandText() As String
                     DataFieldName = DirectCast(ctlChildControl, IOleDbDataFormInterface).DataField
                     DataFieldType = DirectCast(ctlChildControl, IOleDbDataFormInterface).DataType
                     Me.Context.Trace.Warn(DataFieldName & "DataType=" & DataFieldType.ToString)
+                    DataFieldVal = Nothing
                     ' The match is on the exact full type name, so a class derived from one of
-                    ' these controls is not handled by any case.
+                    ' these controls is not handled by any case and is left out.
                     Select Case ctlChildControl.GetType.ToString
                         Case "Priromex.OleDbDataTextBox"
                             DataFieldVal = DirectCast(ctlChildControl, OleDbDataTextBox).Text
@@ -426,7 +427,7 @@ Public Property CommandText() As String
                             DataFieldVal = DirectCast(ctlChildControl, OleDbDataDropDownList).SelectedItem.Value
 
                         Case "Priromex.OleDbDataListBox", "Priromex.OleDbDataCheckBoxList", "Priromex.OleDbDataRadioButtonList"
-                            DataFieldVal = DirectCast(ctlChildControl, ListControl).SelectedItem.Value
+                            DataFieldVal = DirectCast(ctlChildControl, ListControl).SelectedValue
 
                         Case "Priromex.OleDbDataCheckBox"
                             If DirectCast(ctlChildControl, OleDbDataCheckBox).Checked Then
@@ -443,7 +444,7 @@ Public Property CommandText() As String
 
                     End Select
 
-                    _dataFields.Add(New OleDbDataField(DataFieldName, DataFieldVal, DataFieldType))
+                    If DataFieldVal IsNot Nothing Then _dataFields.Add(New OleDbDataField(DataFieldName, DataFieldVal, DataFieldType))
                 End If
             End If
 
@@ -525,6 +526,12 @@ Public Property CommandText() As String
                             Else
                                 ovp.Value = SqlInt16.Parse(dff.DataFieldValue)
                             End If
+                        Case OleDbType.TinyInt
+                            If dff.DataFieldValue = String.Empty Then
+                                ovp.Value = DBNull.Value
+                            Else
+                                ovp.Value = SqlByte.Parse(dff.DataFieldValue)
+                            End If
                         Case OleDbType.Decimal
                             If dff.DataFieldValue = String.Empty Then
                                 ovp.Value = DBNull.Value
@@ -545,7 +552,7 @@ Public Property CommandText() As String
             Next
 
             For i = 0 To AryDataKeyFields.Length - 1
-                cmd.Parameters.Add(New OleDbParameter("@key_" & AryDataKeyFields(i), AryDataKeyValues(i)))
+                cmd.Parameters.Add(New OleDbParameter("@key_" & AryDataKeyFields(i), AryDataKeyValues(i).Trim))
             Next
 
             Try
@@ -734,7 +741,7 @@ Public Property CommandText() As String
         Dim ctlChildControl As Control
         Dim tmpddl As OleDbDataDropDownList
         Dim tmplstItem As ListItem
-        Dim tmplst As OleDbDataListBox
+        Dim tmplst As ListControl
 
         For Each ctlChildControl In ctlMasterControl.Controls
 
@@ -762,8 +769,8 @@ Public Property CommandText() As String
                                     End If
                                 Next
                             End If
-                        Case "Priromex.OleDbDataListBox"
-                            tmplst = DirectCast(ctlChildControl, OleDbDataListBox)
+                        Case "Priromex.OleDbDataListBox", "Priromex.OleDbDataCheckBoxList", "Priromex.OleDbDataRadioButtonList"
+                            tmplst = DirectCast(ctlChildControl, ListControl)
                             tmplst.SelectedIndex = -1
                             If fieldValue IsNot DBNull.Value Then
                                 For Each tmplstItem In tmplst.Items
@@ -1001,7 +1008,7 @@ Public Property CommandText() As String
                         ' Decimal is checked as a currency amount.
                         cpv.Operator = ValidationCompareOperator.DataTypeCheck
                         Select Case dff.DataFieldType
-                            Case OleDbType.Integer
+                            Case OleDbType.Integer, OleDbType.SmallInt, OleDbType.TinyInt
                                 cpv.Type = ValidationDataType.Integer
                                 cpv.Text = "(Must be integer)"
                             Case OleDbType.Numeric
@@ -1016,7 +1023,7 @@ Public Property CommandText() As String
 
                     Case OleDbType.Boolean
                         '<BR>
-                        Me.Controls.Add(New LiteralControl("<br>"))
+                        td.Controls.Add(New LiteralControl("<br>"))
                         chk = New OleDbDataCheckBox()
                         chk.ID = dff.DataFieldName
                         chk.DataField = dff.DataFieldName
@@ -1105,12 +1112,12 @@ Public Property CommandText() As String
     End Sub
 
     ''' <summary>
-    ''' Loading happens in Render, after the child controls exist and after view state has been
-    ''' saved, so the loaded values reach the next request only as posted form data. They are
+    ''' Loading happens in PreRender, after the child controls exist and before view state is
+    ''' saved, so the loaded values are kept in view state as well as posted. They are
     ''' loaded only on the first request, never on a postback, so user edits are not overwritten
     ''' by the stored record.
     ''' </summary>
-    Protected Overrides Sub Render(ByVal tw As System.Web.UI.HtmlTextWriter)
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         'Refresh data if not post back
         If Not System.Web.HttpContext.Current Is Nothing Then
             If Not Me.Page.IsPostBack Then
@@ -1118,7 +1125,7 @@ Public Property CommandText() As String
             End If
         End If
 
-        MyBase.Render(tw)
+        MyBase.OnPreRender(e)
     End Sub
 
     Private Sub InitDataFieldsFromDB()
@@ -1242,13 +1249,14 @@ Public Property CommandText() As String
     ''' A connection that was open when supplied is left open for its owner to close.
     ''' </summary>
     Private Sub DisposeConnection()
-        If Not _conInitialState And Not _connection Is Nothing Then
+        If _conOpened And Not _conInitialState And Not _connection Is Nothing Then
             _connection.Close()
         End If
     End Sub
 
     Public Overrides Sub Dispose()
         Me.DisposeConnection()
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>
@@ -1265,9 +1273,8 @@ Public Property CommandText() As String
                 btnAdd_Click(source, args)
                 ret = True
                 ' A non-blank CommandArgument is used as a redirect URL after the handler
-                ' runs, whatever the handler's result. Response.Redirect ends the current
-                ' response.
-                If Cmd.CommandArgument.Trim <> String.Empty Then
+                ' runs, unless it failed. Response.Redirect ends the current response.
+                If Cmd.CommandArgument.Trim <> String.Empty AndAlso Me.Page.IsValid AndAlso _dataError Is Nothing Then
                     Me.Context.Response.Redirect(CStr(Cmd.CommandArgument))
                 End If
 
@@ -1278,7 +1285,7 @@ Public Property CommandText() As String
                 ret = True
                 'we want ret to always be true, otherwise updates will bubble to page
                 'need to check return URL and redirect if needed
-                If Cmd.CommandArgument.Trim <> String.Empty Then
+                If Cmd.CommandArgument.Trim <> String.Empty AndAlso Me.Page.IsValid AndAlso _dataError Is Nothing Then
                     Me.Context.Response.Redirect(CStr(Cmd.CommandArgument))
                 End If
 

@@ -461,7 +461,8 @@ Public Class SqlDataForm
     ''' <summary>
     ''' Collects the current input values into _dataFields in control-tree order, depth first.
     ''' That order becomes the column order of the INSERT and UPDATE statements. Inputs flagged
-    ''' DataReadOnly are left out, so they are never written.
+    ''' DataReadOnly, and inputs of a type that no case below names, are left out, so they are
+    ''' never written.
     ''' </summary>
     Private Sub BuildDataFields(ByVal ctlMasterControl As Control)
         Dim ctlControl As Control
@@ -479,6 +480,7 @@ Public Class SqlDataForm
 
                     Context.Trace.Warn(ctlControl.GetType.ToString)
 
+                    objValue = Nothing
                     Select Case ctlControl.GetType.ToString
 
                         Case "Priromex.DataTextBox"
@@ -488,7 +490,7 @@ Public Class SqlDataForm
                             objValue = DirectCast(ctlControl, DataDropDownList).SelectedItem.Value
 
                         Case "Priromex.DataListBox", "Priromex.DataCheckBoxList", "Priromex.DataRadioButtonList"
-                            objValue = DirectCast(ctlControl, ListControl).SelectedItem.Value
+                            objValue = DirectCast(ctlControl, ListControl).SelectedValue
 
                         Case "Priromex.DataCheckBox"
                             If DirectCast(ctlControl, DataCheckBox).Checked Then
@@ -506,7 +508,7 @@ Public Class SqlDataForm
 
                     End Select
 
-                    _dataFields.Add(New DataField(sFieldName, objValue, sFieldType))
+                    If objValue IsNot Nothing Then _dataFields.Add(New DataField(sFieldName, objValue, sFieldType))
                 End If
             End If
 
@@ -590,11 +592,23 @@ Public Class SqlDataForm
                             Else
                                 parm.Value = SqlTypes.SqlInt16.Parse(CType(df.DataFieldValue, String))
                             End If
+                        Case SqlDbType.TinyInt
+                            If df.DataFieldValue = String.Empty Then
+                                parm.Value = DBNull.Value
+                            Else
+                                parm.Value = SqlTypes.SqlByte.Parse(CType(df.DataFieldValue, String))
+                            End If
                         Case SqlDbType.Money
                             If df.DataFieldValue = String.Empty Then
                                 parm.Value = DBNull.Value
                             Else
                                 parm.Value = SqlTypes.SqlMoney.Parse(CType(df.DataFieldValue, String))
+                            End If
+                        Case SqlDbType.DateTime
+                            If df.DataFieldValue = String.Empty Then
+                                parm.Value = DBNull.Value
+                            Else
+                                parm.Value = df.DataFieldValue
                             End If
 
                         Case Else
@@ -605,7 +619,7 @@ Public Class SqlDataForm
             Next
 
             For i = 0 To arrKeyFields.Length - 1
-                cmdUpdate.Parameters.Add(New SqlParameter("@key_" & arrKeyFields(i).Trim(), CStr(arrKeyValues(i))))
+                cmdUpdate.Parameters.Add(New SqlParameter("@key_" & arrKeyFields(i).Trim(), CStr(arrKeyValues(i).Trim())))
             Next
 
             ' Only errors from the statement itself are caught. The message is kept in
@@ -654,8 +668,7 @@ Public Class SqlDataForm
 
                     Select Case df.DataFieldType
                         Case SqlDbType.Int
-                            ' Same blank-to-NULL rule as Update; here TinyInt is handled that
-                            ' way as well.
+                            ' Same blank-to-NULL rule as Update.
                             If df.DataFieldValue = String.Empty Then
                                 parm.Value = DBNull.Value
                             Else
@@ -678,6 +691,12 @@ Public Class SqlDataForm
                                 parm.Value = DBNull.Value
                             Else
                                 parm.Value = SqlTypes.SqlMoney.Parse(CType(df.DataFieldValue, String))
+                            End If
+                        Case SqlDbType.DateTime
+                            If df.DataFieldValue = String.Empty Then
+                                parm.Value = DBNull.Value
+                            Else
+                                parm.Value = df.DataFieldValue
                             End If
                         Case Else
                             parm.Value = df.DataFieldValue
@@ -771,7 +790,7 @@ Public Class SqlDataForm
         Dim ctlControl As Control
         Dim dl As DataDropDownList
         Dim li As ListItem
-        Dim lst As DataListBox
+        Dim lst As ListControl
         Dim sControlType As String
 
         For Each ctlControl In ctlMasterControl.Controls
@@ -802,8 +821,8 @@ Public Class SqlDataForm
                                 End If
                             Next
                         End If
-                    ElseIf sControlType = "Priromex.DataListBox" Then
-                        lst = CType(ctlControl, DataListBox)
+                    ElseIf sControlType = "Priromex.DataListBox" Or sControlType = "Priromex.DataCheckBoxList" Or sControlType = "Priromex.DataRadioButtonList" Then
+                        lst = CType(ctlControl, ListControl)
                         lst.SelectedIndex = -1
                         If Not fieldValue Is System.DBNull.Value Then
                             For Each li In lst.Items
@@ -1036,7 +1055,7 @@ Public Class SqlDataForm
                         compareVal.Operator = ValidationCompareOperator.DataTypeCheck
 
                         Select Case df.DataFieldType
-                            Case SqlDbType.Int
+                            Case SqlDbType.Int, SqlDbType.SmallInt, SqlDbType.TinyInt
                                 compareVal.Type = ValidationDataType.Integer
                                 compareVal.Text = "(Must be integer)"
                             Case SqlDbType.Decimal
@@ -1049,7 +1068,7 @@ Public Class SqlDataForm
                         newCell.Controls.Add(compareVal)
 
                     Case SqlDbType.Bit
-                        Me.Controls.Add(New LiteralControl("<br>"))
+                        newCell.Controls.Add(New LiteralControl("<br>"))
                         Dim dcb As New DataCheckBox
                         dcb.ID = df.DataFieldName
                         dcb.DataField = df.DataFieldName
@@ -1143,16 +1162,17 @@ Public Class SqlDataForm
 
 
     ''' <summary>
-    ''' The record is loaded just before rendering, and only on the first request. Postbacks
-    ''' keep what the user posted, so DataKeyValue can be set anywhere before rendering.
+    ''' The record is loaded at PreRender, before view state is saved, and only on the first
+    ''' request. Postbacks keep what the user posted, so DataKeyValue can be set anywhere up to
+    ''' the page's own PreRender.
     ''' </summary>
-    Protected Overrides Sub Render(ByVal tw As HtmlTextWriter)
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         If Not HttpContext.Current Is Nothing Then
             If Not Me.Page.IsPostBack Then
                 Me.Refresh()
             End If
         End If
-        MyBase.Render(tw)
+        MyBase.OnPreRender(e)
     End Sub
 
 
@@ -1268,20 +1288,21 @@ Public Class SqlDataForm
 
     Private Sub DisposeConnection()
         ' Closes only a connection this control opened itself.
-        If Not _conInitialState And Not _connection Is Nothing Then
+        If _conOpened And Not _conInitialState And Not _connection Is Nothing Then
             _connection.Close()
         End If
     End Sub
 
     Public Overrides Sub Dispose()
         DisposeConnection()
+        MyBase.Dispose()
     End Sub
 
 
     ''' <summary>
     ''' Command buttons placed inside the form bubble up here, and CommandName Add, Update or
     ''' Cancel runs the matching handler. A non-empty CommandArgument is a URL to redirect to
-    ''' once the handler has run.
+    ''' once the handler has run, unless Add or Update failed.
     ''' </summary>
     Protected Overrides Function OnBubbleEvent(ByVal source As Object, ByVal args As EventArgs) As Boolean
         Dim handled As Boolean = False
@@ -1291,14 +1312,14 @@ Public Class SqlDataForm
             If ea.CommandName = "Add" Then
                 btnAdd_Click(source, args)
                 handled = True
-                If ea.CommandArgument.Trim <> String.Empty Then
+                If ea.CommandArgument.Trim <> String.Empty AndAlso Page.IsValid AndAlso _dataError Is Nothing Then
                     Context.Response.Redirect(ea.CommandArgument)
                 End If
             End If
             If ea.CommandName = "Update" Then
                 btnUpdate_Click(source, args)
                 handled = True
-                If ea.CommandArgument.Trim <> String.Empty Then
+                If ea.CommandArgument.Trim <> String.Empty AndAlso Page.IsValid AndAlso _dataError Is Nothing Then
                     Context.Response.Redirect(ea.CommandArgument)
                 End If
             End If
@@ -1310,5 +1331,6 @@ Public Class SqlDataForm
                 End If
             End If
         End If
+        Return handled
     End Function
 End Class

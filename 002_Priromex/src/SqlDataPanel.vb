@@ -131,7 +131,7 @@ Public Class SqlDataPanel
     End Property
     ''' <summary>
     ''' A comma-separated list of key values in the same order as DataKeyField, so no single
-    ''' value may contain a comma. Refresh trims each value; Update passes each one as written.
+    ''' value may contain a comma. Refresh and Update trim each value.
     ''' </summary>
     Public Property DataKeyValue() As String Implements ISqlDataControlContainer.DataKeyValue
         Get
@@ -351,9 +351,9 @@ Public Class SqlDataPanel
     End Sub
     ''' <summary>
     ''' Collects one DataField per writable input in control-tree order, and that order fixes
-    ''' the column order in the SQL. Read-only inputs are skipped so identity and computed
-    ''' columns are never written. Every value is turned into a string; check boxes give "True"
-    ''' or "False".
+    ''' the column order in the SQL. Read-only inputs, and inputs of a type that no case below
+    ''' names, are skipped, so identity and computed columns are never written. Every value is
+    ''' turned into a string; check boxes give "True" or "False".
     ''' </summary>
     Private Sub BuildDataFields(ByVal ctlMasterControl As Control)
         Dim SingleControl As Control
@@ -368,12 +368,13 @@ Public Class SqlDataPanel
                 DataFieldType = CType(SingleControl, IDataFormInterface).DataType
                 Me.Context.Trace.Warn(SingleControl.GetType.ToString)
                 ThisControlType = SingleControl.GetType.ToString
+                DataFieldValue = Nothing
                 If ThisControlType = "Priromex.DataTextBox" Then
                     DataFieldValue = CType(SingleControl, DataTextBox).Text
                 ElseIf ThisControlType = "Priromex.DataDropDownList" Then
                     DataFieldValue = CType(SingleControl, DataDropDownList).SelectedItem.Value
                 ElseIf ThisControlType = "Priromex.DataListBox" OrElse ThisControlType = "Priromex.DataCheckBoxList" OrElse ThisControlType = "Priromex.DataRadioButtonList" Then
-                    DataFieldValue = CType(SingleControl, ListControl).SelectedItem.Value
+                    DataFieldValue = CType(SingleControl, ListControl).SelectedValue
                 ElseIf ThisControlType = "Priromex.DataCheckBox" Then
                     If CType(SingleControl, DataCheckBox).Checked Then
                         DataFieldValue = True
@@ -387,7 +388,7 @@ Public Class SqlDataPanel
                         DataFieldValue = False
                     End If
                 End If
-                _dataFields.Add(New DataField(DataFieldName, CStr(DataFieldValue), DataFieldType))
+                If DataFieldValue IsNot Nothing Then _dataFields.Add(New DataField(DataFieldName, CStr(DataFieldValue), DataFieldType))
             End If
             If SingleControl.HasControls Then
                 BuildDataFields(SingleControl)
@@ -443,11 +444,23 @@ Public Class SqlDataPanel
                             Else
                                 DataFieldParam.Value = Data.SqlTypes.SqlInt16.Parse(DataField.DataFieldValue)
                             End If
+                        Case SqlDbType.TinyInt
+                            If DataField.DataFieldValue = String.Empty Then
+                                DataFieldParam.Value = Convert.DBNull
+                            Else
+                                DataFieldParam.Value = Data.SqlTypes.SqlByte.Parse(DataField.DataFieldValue)
+                            End If
                         Case SqlDbType.Money
                             If DataField.DataFieldValue = String.Empty Then
                                 DataFieldParam.Value = Convert.DBNull
                             Else
                                 DataFieldParam.Value = Data.SqlTypes.SqlMoney.Parse(DataField.DataFieldValue)
+                            End If
+                        Case SqlDbType.DateTime
+                            If DataField.DataFieldValue = String.Empty Then
+                                DataFieldParam.Value = Convert.DBNull
+                            Else
+                                DataFieldParam.Value = DataField.DataFieldValue
                             End If
                         ' Other types get the raw text and the typed parameter converts it
                         ' when the command runs. A failed conversion is therefore caught below
@@ -459,7 +472,7 @@ Public Class SqlDataPanel
                 End If
             Next
             For x = 0 To keyNames.Length - 1
-                com.Parameters.Add(New SqlParameter("@key_" & keyNames(x).Trim, keyValues(x)))
+                com.Parameters.Add(New SqlParameter("@key_" & keyNames(x).Trim, keyValues(x).Trim))
             Next
             ' Only errors from running the command are caught. The message is kept for the
             ' caller and for the label.
@@ -521,6 +534,12 @@ Public Class SqlDataPanel
                             Else
                                 DataFieldParam.Value = Data.SqlTypes.SqlMoney.Parse(DataField.DataFieldValue)
                             End If
+                        Case SqlDbType.DateTime
+                            If DataField.DataFieldValue = String.Empty Then
+                                DataFieldParam.Value = Convert.DBNull
+                            Else
+                                DataFieldParam.Value = DataField.DataFieldValue
+                            End If
                         Case Else
                             DataFieldParam.Value = DataField.DataFieldValue
                             Exit Select
@@ -579,7 +598,7 @@ Public Class SqlDataPanel
         Dim ThisControlType As String
         Dim dropDown As DataDropDownList
         Dim listItem As ListItem
-        Dim listBox As DataListBox
+        Dim listBox As ListControl
         For Each SingleControl In ctlMasterControl.Controls
             If SingleControl.GetType().GetInterface("IDataFormInterface") Is Nothing Then
             ElseIf CType(SingleControl, IDataFormInterface).DataField = fieldName Then
@@ -606,8 +625,8 @@ Public Class SqlDataPanel
                             End If
                         Next
                     End If
-                ElseIf ThisControlType = "Priromex.DataListBox" Then
-                    listBox = CType(SingleControl, DataListBox)
+                ElseIf ThisControlType = "Priromex.DataListBox" OrElse ThisControlType = "Priromex.DataCheckBoxList" OrElse ThisControlType = "Priromex.DataRadioButtonList" Then
+                    listBox = CType(SingleControl, ListControl)
                     listBox.SelectedIndex = -1
                     If fieldValue IsNot DBNull.Value Then
                         For Each listItem In listBox.Items
@@ -815,7 +834,7 @@ Public Class SqlDataPanel
                         objValidate.ControlToValidate = DataField.DataFieldName
                         objValidate.Operator = ValidationCompareOperator.DataTypeCheck
                         Select Case DataField.DataFieldType
-                            Case SqlDbType.Int
+                            Case SqlDbType.Int, SqlDbType.SmallInt, SqlDbType.TinyInt
                                 objValidate.Type = ValidationDataType.Integer
                                 objValidate.Text = "(Must be integer)"
                             Case SqlDbType.Decimal
@@ -827,7 +846,7 @@ Public Class SqlDataPanel
                         End Select
                         newCell.Controls.Add(objValidate)
                     Case SqlDbType.Bit
-                        Me.Controls.Add(New LiteralControl("<br>"))
+                        newCell.Controls.Add(New LiteralControl("<br>"))
                         objCheckbox = New DataCheckBox
                         objCheckbox.ID = DataField.DataFieldName
                         objCheckbox.DataField = DataField.DataFieldName
@@ -901,17 +920,17 @@ Public Class SqlDataPanel
         End If
     End Sub
     ''' <summary>
-    ''' The record is loaded at render time on the first request only. Keys set anywhere earlier
-    ''' in the page cycle are honoured. On postbacks the inputs keep the posted values instead
-    ''' of being reloaded.
+    ''' The record is loaded at PreRender on the first request only, so that view state keeps
+    ''' what was loaded. Keys set up to the page's own PreRender are honoured. On postbacks the
+    ''' inputs keep the posted values instead of being reloaded.
     ''' </summary>
-    Protected Overrides Sub Render(ByVal tw As HtmlTextWriter)
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         If Not HttpContext.Current Is Nothing _
            AndAlso Not Page.IsPostBack _
            Then
             Refresh()
         End If
-        MyBase.Render(tw)
+        MyBase.OnPreRender(e)
     End Sub
     ''' <summary>
     ''' The column list is cached in ViewState, so the database is queried only on the first
@@ -997,7 +1016,7 @@ Public Class SqlDataPanel
     ''' left to its owner.
     ''' </summary>
     Private Sub DisposeConnection()
-        If _conInitialState = False _
+        If _conOpened And _conInitialState = False _
            And Not _connection Is Nothing _
            Then
             _connection.Close()
@@ -1006,11 +1025,12 @@ Public Class SqlDataPanel
     End Sub
     Public Overrides Sub Dispose()
         DisposeConnection()
+        MyBase.Dispose()
     End Sub
     ''' <summary>
     ''' Lets buttons declared inside the panel trigger Add, Update or Cancel through their
     ''' CommandName. A non-blank CommandArgument is treated as a URL and redirected to after the
-    ''' action, whatever the result. Returning True stops further bubbling. The generated
+    ''' action, unless Add or Update failed. Returning True stops further bubbling. The generated
     ''' buttons have no CommandName and use their Click handlers instead.
     ''' </summary>
     Protected Overrides Function OnBubbleEvent(ByVal source As Object, ByVal args As EventArgs) As Boolean
@@ -1021,14 +1041,14 @@ Public Class SqlDataPanel
                 Me.Context.Trace.Warn("Clicked Add!")
                 btnAdd_Click(source, args)
                 handled = True
-                If ev.CommandArgument.Trim() <> String.Empty Then
+                If ev.CommandArgument.Trim() <> String.Empty AndAlso Me.Page.IsValid AndAlso _dataError Is Nothing Then
                     Me.Context.Response.Redirect(ev.CommandArgument)
                 End If
             End If
             If ev.CommandName = "Update" Then
                 btnUpdate_Click(source, args)
                 handled = True
-                If ev.CommandArgument.Trim() <> String.Empty Then
+                If ev.CommandArgument.Trim() <> String.Empty AndAlso Me.Page.IsValid AndAlso _dataError Is Nothing Then
                     Me.Context.Response.Redirect(ev.CommandArgument)
                 End If
             End If

@@ -7,9 +7,10 @@ Imports System.Web.UI.WebControls
 ''' <summary>
 ''' The page that the library's tests request from the host (Pages/Control.aspx). On every request,
 ''' as markup would, it holds a SqlDataPanel inside a form, or a SqlDataForm, set up from the query
-''' string: control (panel or form), table, mode, key (DataKeyValue of DataKeyField "Id"),
-''' submit=1 (ShowSubmit), declared=1 (Data* controls and buttons inside instead of the automatic
-''' form; redirect sets the buttons' CommandArgument) and navigator=1 (a SqlDataNavigator over it).
+''' string: control (panel or form), table, mode, key (DataKeyValue of DataKeyField "Id", or of
+''' keyfield), submit=1 (ShowSubmit), declared=1 (Data* controls and buttons inside instead of the
+''' automatic form; redirect sets the buttons' CommandArgument) and navigator=1 (a SqlDataNavigator
+''' over it).
 ''' The Events label shows the Submit and Cancel events and the navigator's BOF and EOF.
 ''' </summary>
 Public Class ControlPage
@@ -51,7 +52,7 @@ Public Class ControlPage
         End If
         container.ID = "Data"
         data.TableName = query("table")
-        data.DataKeyField = "Id"
+        data.DataKeyField = If(query("keyfield"), "Id")
         data.DataKeyValue = query("key")
         If query("declared") = "1" Then AddDeclaredControls(container, query("redirect"))
         If query("navigator") = "1" Then
@@ -74,6 +75,9 @@ Public Class ControlPage
         Dim name As New DataTextBox
         name.ID = "Name"
         name.DataField = "Name"
+        Dim notes As New DerivedTextBox
+        notes.ID = "Notes"
+        notes.DataField = "Notes"
         Dim id As New DataLabel
         id.ID = "IdLabel"
         id.DataField = "Id"
@@ -107,7 +111,7 @@ Public Class ControlPage
         Dim vip As New DataRadioButton
         vip.ID = "Vip"
         vip.DataField = "Vip"
-        For Each control As Control In New Control() {name, id, age, active, city, color, size, shape, vip, _
+        For Each control As Control In New Control() {name, notes, id, age, active, city, color, size, shape, vip, _
                                                       New DataAddButton, New DataUpdateButton, New DataCancelButton}
             If TypeOf control Is Button Then
                 Dim button = CType(control, Button)
@@ -131,4 +135,9 @@ Public Class ControlPage
         Dim navigator = CType(s, SqlDataNavigator)
         _events.Text &= String.Format("BOF={0} EOF={1} ", navigator.BOF, navigator.EOF)
     End Sub
+End Class
+
+''' <summary>A page's own type derived from DataTextBox, which the containers match by no case.</summary>
+Public Class DerivedTextBox
+    Inherits DataTextBox
 End Class

@@ -91,7 +91,7 @@ Friend Class HostPage
         Dim table = "People" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Query(String.Format("CREATE TABLE {0} (Id int IDENTITY(1,1) PRIMARY KEY, Name nvarchar(20) NOT NULL UNIQUE, " &
                             "Age int, Pay money, Born datetime, Active bit, Notes ntext, City nvarchar(10), " &
-                            "Color nvarchar(10), Size nvarchar(5), Shape nvarchar(10), Vip bit)", table))
+                            "Color nvarchar(10), Size nvarchar(5), Shape nvarchar(10), Vip bit, Rank smallint, Level tinyint)", table))
         For Each person In names
             Query(String.Format("insert into {0} (Name, Age, Born) values (@p0, 40, '2000-01-01')", table), person)
         Next

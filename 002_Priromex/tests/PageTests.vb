@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
@@ -25,6 +26,9 @@ Public Class PageTests
         Assert.Contains("(Must be money amount)", refused.Html)
         Assert.Contains("(Must be date/time)", refused.Html)
         Assert.Empty(HostPage.Query("select * from " & table))
+        Dim notNumbers = page.Click("Add Record", "Name", "Ann", "Born", "2001-02-03", "Rank", "x", "Level", "y")
+        Assert.Equal(2, Regex.Matches(notNumbers.Html, ">\(Must be integer\)<").Count)
+        Assert.Empty(HostPage.Query("select * from " & table))
 
         Dim added = page.Click("Add Record", "Name", "Ann", "Age", "", "Pay", "12.5", "Born", "2001-02-03", "Active", "on", "Notes", "Likes tea")
         Dim stored = Row(table, "Ann")
@@ -35,6 +39,8 @@ Public Class PageTests
         Assert.Equal("Likes tea", CStr(stored(6)))
         Assert.Equal("", added.Value("Name"))
         Assert.Null(added.Value("Active"))
+        added.Click("Add Record", "Name", "Bea", "Born", "")
+        Assert.IsType(Of DBNull)(Row(table, "Bea")(4))
     End Sub
 
     <Theory, InlineData("panel"), InlineData("form")>
@@ -54,8 +60,9 @@ Public Class PageTests
         Assert.Equal("40", page.Value("Age"))
         Assert.DoesNotContain("Add Record", page.Html)
 
-        page = page.Click("Update", "Name", "Anna", "Age", "41")
+        page = page.Click("Update", "Name", "Anna", "Age", "41", "Born", "", "Level", "")
         Assert.Equal(41, CInt(Row(table, "Anna")(2)))
+        Assert.IsType(Of DBNull)(Row(table, "Anna")(4))
 
         Dim failed = page.Click("Update", "Name", "Bob")
         Assert.Contains("UNIQUE constraint failed", failed.Html)
@@ -64,6 +71,11 @@ Public Class PageTests
         Dim cancelled = page.Click("Cancel", "Name", "Zed")
         Assert.Equal("Anna", cancelled.Value("Name"))
         Assert.Contains("Cancel", cancelled.Events)
+
+        Dim composite = HostPage.Open(String.Format("control={0}&table={1}&mode=UpdateRecord&keyfield=Id,Name&key=2,%20Bob", control, table))
+        Assert.Equal("Bob", composite.Value("Name"))
+        composite.Click("Update", "Age", "52")
+        Assert.Equal(52, CInt(Row(table, "Bob")(2)))
     End Sub
 
     <Theory, InlineData("panel"), InlineData("form")>
@@ -82,7 +94,7 @@ Public Class PageTests
     <Theory, InlineData("panel"), InlineData("form")>
     Public Sub DeclaredControls_RefreshFillsThem_TheButtonsAddUpdateAndCancel(ByVal control As String)
         Dim table = HostPage.NewTable("Ann")
-        HostPage.Query(String.Format("update {0} set Active = 1, City = 'Rome', Color = 'Blue' where Id = 1", table))
+        HostPage.Query(String.Format("update {0} set Active = 1, Notes = 'Likes tea', City = 'Rome', Color = 'Blue', Size = 'M', Shape = 'Square' where Id = 1", table))
         Dim page = HostPage.Open(String.Format("control={0}&table={1}&mode=Custom&declared=1&key=1", control, table))
         Assert.Equal("Ann", page.Value("Name"))
         Assert.Matches("<span id=""(Data_)?IdLabel"">1</span>", page.Html)
@@ -90,15 +102,20 @@ Public Class PageTests
         Assert.Equal("on", page.Value("Active"))
         Assert.Equal("Rome", page.Value("City"))
         Assert.Equal("Blue", page.Value("Color"))
+        Assert.Equal("M", page.Value("Size$1"))
+        Assert.Equal("Square", page.Value("Shape"))
 
         page = page.Click("Update", "Name", "Anna", "Age", "", "Active", Nothing, "City", "Oslo", "Color", "Red",
                           "Size$1", "M", "Shape", "Square", "Vip", "Vip")
-        Assert.Equal(New Object() {1, "Anna", DBNull.Value, DBNull.Value, New DateTime(2000, 1, 1), False, DBNull.Value, "Oslo", "Red", "M", "Square", True},
+        Assert.Equal(New Object() {1, "Anna", DBNull.Value, DBNull.Value, New DateTime(2000, 1, 1), False, "Likes tea", "Oslo", "Red", "M", "Square", True, DBNull.Value, DBNull.Value},
                      Row(table, "Anna"))
+        Assert.Matches("<span id=""(Data_)?IdLabel"">1</span>", page.Html)
 
         page = page.Click("Add", "Name", "Cid", "Size$0", "S", "Size$1", Nothing, "Shape", "Round")
         Assert.Equal("S", CStr(Row(table, "Cid")(9)))
         Assert.Equal("", page.Value("Name"))
+        page.Click("Add", "Name", "Dan", "Color", Nothing, "Size$0", Nothing, "Size$1", Nothing)
+        Assert.Equal(New Object() {"", ""}, Row(table, "Dan").Skip(8).Take(2).ToArray())
 
         page = page.Click("Cancel")
         Assert.Equal("Anna", page.Value("Name"))
@@ -106,8 +123,11 @@ Public Class PageTests
 
     <Theory, InlineData("panel"), InlineData("form")>
     Public Sub DeclaredButtons_RedirectToTheirCommandArgumentAfterTheAction(ByVal control As String)
-        Dim table = HostPage.NewTable("Ann")
+        Dim table = HostPage.NewTable("Ann", "Bob")
         Dim page = HostPage.Open(String.Format("control={0}&table={1}&mode=Custom&declared=1&key=1&redirect=Done.aspx", control, table))
+        Dim failed = page.Click("Update", "Name", "Bob", "Color", "Red", "Size$0", "S", "Shape", "Round")
+        Assert.Equal(Net.HttpStatusCode.OK, failed.Response.StatusCode)
+        Assert.NotNull(Row(table, "Ann"))
         Dim redirected = page.Click("Update", "Name", "Anna", "Color", "Red", "Size$0", "S", "Shape", "Round")
         Assert.Equal(Net.HttpStatusCode.Found, redirected.Response.StatusCode)
         Assert.EndsWith("Done.aspx", redirected.Response.Headers.Location.ToString())
