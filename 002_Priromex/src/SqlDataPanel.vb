@@ -296,8 +296,7 @@ Public Class SqlDataPanel
         ' Nothing is written while any validator on the page fails; the validators' messages
         ' show instead.
         If Me.Page.IsValid = True Then
-            Dim addResults As Boolean = Me.Save()
-            If addResults = True Then
+            If Me.Save() Then
                 ' The form is cleared only after success, so failed input stays on screen for
                 ' correction.
                 Me.Clear()
@@ -311,8 +310,7 @@ Public Class SqlDataPanel
     End Sub
     Private Sub btnUpdate_Click(ByVal s As Object, ByVal e As EventArgs)
         If Me.Page.IsValid = True Then
-            Dim updateResults As Boolean = Me.Update()
-            If updateResults = False Then
+            If Not Me.Update() Then
                 lblMessage.ForeColor = Color.Red
                 lblMessage.BackColor = Color.LightYellow
                 lblMessage.Text = _dataError
@@ -399,26 +397,26 @@ Public Class SqlDataPanel
         _dataFields = New ArrayList
         BuildDataFields(Me)
         If _dataFields.Count > 0 Then
-            Dim fieldList As String
-            Dim fieldList2 As String
+            Dim whereList As String
+            Dim setList As String
             Dim DataFieldParam As SqlParameter
             For Each DataField As DataField In _dataFields
-                fieldList2 &= DataField.DataFieldName & "= @" & DataField.DataFieldName & ","
+                setList &= DataField.DataFieldName & "= @" & DataField.DataFieldName & ","
             Next
-            fieldList2 = fieldList2.Remove(fieldList2.Length - 1, 1)
+            setList = setList.Remove(setList.Length - 1, 1)
             Dim keyNames As String() = DataKeyField.Split(","c)
-            Dim keyValues As String() = DataKeyValue.ToString.Split(","c)
+            Dim keyValues As String() = DataKeyValue.Split(","c)
             ' This is thrown before any database work and is not caught below, so it reaches
             ' the caller rather than DataError.
             If keyNames.Length <> keyValues.Length Then Throw New ArgumentException("DataKeyField and DataKeyValue have different number of values!")
             Dim x As Integer
             For x = 0 To keyNames.Length - 1
-                fieldList &= keyNames(x) & "= @key_" & keyNames(x).Trim
+                whereList &= keyNames(x) & "= @key_" & keyNames(x).Trim
                 If x < keyNames.Length - 1 Then
-                    fieldList &= " And "
+                    whereList &= " And "
                 End If
             Next
-            Dim sql As String = String.Format("Update {0} Set {1} Where {2}", TableName, fieldList2, fieldList)
+            Dim sql As String = String.Format("Update {0} Set {1} Where {2}", TableName, setList, whereList)
             Me.InitConnection()
             Dim com As New SqlCommand(sql, _connection)
             For Each DataField As DataField In _dataFields
@@ -542,7 +540,6 @@ Public Class SqlDataPanel
                             End If
                         Case Else
                             DataFieldParam.Value = DataField.DataFieldValue
-                            Exit Select
                     End Select
                     com.Parameters.Add(DataFieldParam)
                 End If
@@ -565,7 +562,7 @@ Public Class SqlDataPanel
         If DataKeyField <> String.Empty And DataKeyValue <> Nothing Then
             Dim sql As String = String.Format("Select * from {0} Where ", TableName)
             Dim keyNames As String() = DataKeyField.Split(","c)
-            Dim keyValues As String() = DataKeyValue.ToString.Split(","c)
+            Dim keyValues As String() = DataKeyValue.Split(","c)
             If keyNames.Length <> keyValues.Length Then Throw New ArgumentException("DataKeyField and DataKeyValue have different number of values!")
             Dim x As Integer
             For x = 0 To keyNames.Length - 1
@@ -688,7 +685,6 @@ Public Class SqlDataPanel
                 _showUpdate = False
                 _showCancel = True
                 _showDataNavigator = False
-                Exit Select
             Case DataFormMode.UpdateRecord
                 _showUpdate = True
                 _showAdd = False
@@ -734,7 +730,6 @@ Public Class SqlDataPanel
         Dim objCheckbox As DataCheckBox
         Dim objValidate As CompareValidator
         Dim requiredvalidate As RequiredFieldValidator
-        Dim formHeader As String
         Dim dateValidator As CustomValidator
         Dim DataField As DataField
         For Each DataField In _dataFields
@@ -744,8 +739,7 @@ Public Class SqlDataPanel
                 newRow = New TableRow
                 newCell = New TableCell
                 newCell.ApplyStyle(_labelStyle)
-                formHeader = DataField.DataFieldName
-                newCell.Controls.Add(New LiteralControl(formHeader))
+                newCell.Controls.Add(New LiteralControl(DataField.DataFieldName))
                 newRow.Cells.Add(newCell)
                 newCell = New TableCell
                 newCell.ApplyStyle(_fieldStyle)
@@ -962,7 +956,7 @@ Public Class SqlDataPanel
                 dfNew.DataFieldName = CStr(drField("ColumnName"))
                 ' SqlClient reports ProviderType as a SqlDbType value, which is why a plain
                 ' cast works.
-                dfNew.DataFieldType = CType(CInt(drField("ProviderType")), SqlDbType)
+                dfNew.DataFieldType = CType(drField("ProviderType"), SqlDbType)
                 dfNew.DataFieldSize = CInt(drField("ColumnSize"))
                 dfNew.DataFieldReadOnly = CType(drField("IsReadOnly"), Boolean)
                 dfNew.DataFieldAllowNull = CType(drField("AllowDBNull"), Boolean)
