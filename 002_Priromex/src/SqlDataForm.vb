@@ -520,7 +520,7 @@ Public Class SqlDataForm
     End Sub
 
     Public Function Update() As Boolean
-        Dim sbSeperator As String
+        Dim sbWhere As String
         Dim sbSet As String
 
         Dim arrKeyFields() As String
@@ -545,7 +545,7 @@ Public Class SqlDataForm
 
             arrKeyFields = DataKeyField.Split(",")
 
-            arrKeyValues = DataKeyValue.ToString.Split(",")
+            arrKeyValues = DataKeyValue.Split(",")
 
             If arrKeyFields.Length <> arrKeyValues.Length Then
                 Throw New ArgumentException("DataKeyField and DataKeyValue have different number of values!")
@@ -556,14 +556,14 @@ Public Class SqlDataForm
                 ' Key parameters carry a "key_" prefix so a key column that is also an
                 ' editable field does not clash with its SET parameter. For example, @ID holds
                 ' the new value and @key_ID filters the row.
-                sbSeperator += arrKeyFields(i) & "= @key_" & arrKeyFields(i).Trim()
+                sbWhere += arrKeyFields(i) & "= @key_" & arrKeyFields(i).Trim()
                 If i < arrKeyFields.Length - 1 Then
-                    sbSeperator += " And "
+                    sbWhere += " And "
                 End If
             Next
 
 
-            Dim strSql As String = String.Format("Update {0} Set {1} Where {2}", TableName, sbSet, sbSeperator)
+            Dim strSql As String = String.Format("Update {0} Set {1} Where {2}", TableName, sbSet, sbWhere)
 
             InitConnection()
 
@@ -619,7 +619,7 @@ Public Class SqlDataForm
             Next
 
             For i = 0 To arrKeyFields.Length - 1
-                cmdUpdate.Parameters.Add(New SqlParameter("@key_" & arrKeyFields(i).Trim(), CStr(arrKeyValues(i).Trim())))
+                cmdUpdate.Parameters.Add(New SqlParameter("@key_" & arrKeyFields(i).Trim(), arrKeyValues(i).Trim()))
             Next
 
             ' Only errors from the statement itself are caught. The message is kept in
@@ -734,7 +734,7 @@ Public Class SqlDataForm
             ' any query runs.
             arrKeyFields = DataKeyField.Split(",")
 
-            arrKeyValues = DataKeyValue.ToString.Split(",")
+            arrKeyValues = DataKeyValue.Split(",")
 
             If arrKeyFields.Length <> arrKeyValues.Length Then
                 Throw New ArgumentException("DataKeyField and DataKeyValue have different number of values!")
@@ -755,7 +755,7 @@ Public Class SqlDataForm
             For i = 0 To arrKeyFields.Length - 1
                 ' Values are trimmed, so spaces after the commas in DataKeyValue do not reach
                 ' the query.
-                cmdSql.Parameters.Add(New SqlParameter("@" & arrKeyFields(i).Trim, CStr(arrKeyValues(i).Trim)))
+                cmdSql.Parameters.Add(New SqlParameter("@" & arrKeyFields(i).Trim, arrKeyValues(i).Trim))
             Next
 
             Dim drResult As SqlDataReader
@@ -960,8 +960,7 @@ Public Class SqlDataForm
                 newRow = New TableRow
                 newCell = New TableCell
                 newCell.ApplyStyle(_labelStyle)
-                Dim lblName As String = df.DataFieldName
-                newCell.Controls.Add(New LiteralControl(lblName))
+                newCell.Controls.Add(New LiteralControl(df.DataFieldName))
                 newRow.Cells.Add(newCell)
 
 
