@@ -480,7 +480,7 @@ Public Property CommandText() As String
 
             'SQL Where
             AryDataKeyFields = DataKeyField.Split(",")
-            AryDataKeyValues = DataKeyValue.ToString.Split(",")
+            AryDataKeyValues = DataKeyValue.Split(",")
             If AryDataKeyFields.Length <> AryDataKeyValues.Length Then
                 Throw New ArgumentException("DataKeyField and DataKeyValue have different number of values!")
             Else
@@ -683,7 +683,7 @@ Public Property CommandText() As String
             Dim AryDataKeyValues As String()
             Dim i As Integer
             AryDataKeyFields = DataKeyField.Split(",")
-            AryDataKeyValues = DataKeyValue.ToString.Split(",")
+            AryDataKeyValues = DataKeyValue.Split(",")
             If AryDataKeyFields.Length <> AryDataKeyValues.Length Then
                 Throw New ArgumentException("DataKeyField and DataKeyValue have different number of values!")
             Else
@@ -838,7 +838,6 @@ Public Property CommandText() As String
         Dim chk As OleDbDataCheckBox
         Dim nav As OleDbDataNavigator
         Dim dff As OleDbDataField
-        Dim fn As String
 
         ' The mode overrides ShowAdd, ShowUpdate, ShowCancel and ShowDataNavigator, so values
         ' set for these properties on the page have no effect here. ShowSubmit is left as set.
@@ -909,8 +908,7 @@ Public Property CommandText() As String
                 td = New TableCell
                 td.ApplyStyle(_labelStyle)
                 'Add Control to td
-                fn = dff.DataFieldName
-                td.Controls.Add(New LiteralControl(fn))
+                td.Controls.Add(New LiteralControl(dff.DataFieldName))
                 'Add td to table
                 tr.Cells.Add(td)
 
