@@ -252,7 +252,7 @@ Public Class SqlDataNavigator
     ''' Load runs before the buttons' click events on a postback, so the key table is always loaded
     ''' before any move handler reads it.
     ''' </summary>
-    Protected Overrides Sub onLoad(ByVal e As EventArgs)
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
 
         ' ControlToNavigate has to be assigned before Load; every move and the initial load write
         ' the key into it.
