@@ -63,14 +63,8 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        // The checks before and after the assignment are where handlers are detached and attached;
-        // SqlDataPanel1 has none, so only the field changes.
-        if (_SqlDataPanel1 != null) {
-        }
         // Synchronized locks this page instance for the duration of the setter.
         _SqlDataPanel1 = value;
-        if (_SqlDataPanel1 != null) {
-        }
       }
     }
 
@@ -82,11 +76,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_SqlDataNavigator1 != null) {
-        }
         _SqlDataNavigator1 = value;
-        if (_SqlDataNavigator1 != null) {
-        }
       }
     }
 
@@ -121,11 +111,7 @@ namespace DataFormWApp {
       set {
         // No Click handler is wired for this button; only the add, update and delete buttons run
         // code on this page.
-        if (_DataCancelButton1 != null) {
-        }
         _DataCancelButton1 = value;
-        if (_DataCancelButton1 != null) {
-        }
       }
     }
 
@@ -155,11 +141,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_EmpID_Txt != null) {
-        }
         _EmpID_Txt = value;
-        if (_EmpID_Txt != null) {
-        }
       }
     }
 
@@ -171,11 +153,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_FirstName_Txt != null) {
-        }
         _FirstName_Txt = value;
-        if (_FirstName_Txt != null) {
-        }
       }
     }
 
@@ -187,11 +165,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_LastName_Txt != null) {
-        }
         _LastName_Txt = value;
-        if (_LastName_Txt != null) {
-        }
       }
     }
 
@@ -203,11 +177,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_Title_Txt != null) {
-        }
         _Title_Txt = value;
-        if (_Title_Txt != null) {
-        }
       }
     }
 
@@ -219,11 +189,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_City_Txt != null) {
-        }
         _City_Txt = value;
-        if (_City_Txt != null) {
-        }
       }
     }
 
@@ -235,11 +201,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_Cntry_Txt != null) {
-        }
         _Cntry_Txt = value;
-        if (_Cntry_Txt != null) {
-        }
       }
     }
 
@@ -251,11 +213,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_HomePhone_Txt != null) {
-        }
         _HomePhone_Txt = value;
-        if (_HomePhone_Txt != null) {
-        }
       }
     }
 
@@ -267,11 +225,7 @@ namespace DataFormWApp {
       [System.Diagnostics.DebuggerStepThrough()]
       [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
       set {
-        if (_Notes_Txt != null) {
-        }
         _Notes_Txt = value;
-        if (_Notes_Txt != null) {
-        }
       }
     }
 
